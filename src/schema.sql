@@ -4,7 +4,7 @@
 CREATE TABLE IF NOT EXISTS OrderTransaction (TransactionID int NOT NULL, ComputerID int NOT NULL, ShopID int NOT NULL,
   TableID int NOT NULL DEFAULT 0, TransactionStatusID int NOT NULL DEFAULT 1, DocType int NOT NULL DEFAULT 8,
   ReceiptYear int NOT NULL DEFAULT 0, ReceiptMonth int NOT NULL DEFAULT 0, ReceiptID int NOT NULL DEFAULT 0,
-  SaleDate date, CloseComputerID int NOT NULL DEFAULT 0, OpenStaffID int, PaidStaffID int, OpenTime datetime, PaidTime datetime,
+  SaleDate date, CloseComputerID int, OpenStaffID int, PaidStaffID int, OpenTime datetime, PaidTime datetime,
   PRIMARY KEY (TransactionID, ComputerID));
 
 CREATE TABLE IF NOT EXISTS OrderTransactionFront (TransactionID int NOT NULL, ComputerID int NOT NULL, ShopID int NOT NULL,
