@@ -3,9 +3,8 @@
 # report database, its user and its tables. Safe to run again. Run as root.
 set -e
 cd "$(dirname "$0")/.."
-DB_NAME=${REPORTS_DB_NAME:-reports}
-DB_USER=${REPORTS_DB_USER:-reports}
-DB_PASSWORD=${REPORTS_DB_PASSWORD:-reports}
+# The same names as the default connection string in db/ReportsConnection.vb.
+DB_NAME=reports DB_USER=reports DB_PASSWORD=reports
 
 missing=""
 for pkg in mariadb-server odbc-mariadb unixodbc; do
