@@ -117,10 +117,12 @@ Public Class ReportModule
 
         Dim CombineBillHeader As String
         Dim ComBill As DataTable
-        ComBill = getInfo.GetDocType(1, 0, 35, 1, objCnn)
+        ComBill = getInfo.GetDocType(1, 0, 35, LangID, objCnn)
         Dim ComBillComHeader As String = ""
         If ComBill.Rows.Count > 0 Then
-            ComBillComHeader = ComBill.Rows(0).Item("DocumentTypeHeader")
+            If Not IsDBNull(ComBill.Rows(0).Item("DocumentTypeHeader")) Then
+                ComBillComHeader = ComBill.Rows(0).Item("DocumentTypeHeader")
+            End If
         End If
 
         For i = 0 To dtTable.Rows.Count - 1
@@ -265,10 +267,12 @@ Public Class ReportModule
 
         Dim CombineBillHeader As String
         Dim ComBill As DataTable
-        ComBill = getInfo.GetDocType(1, 0, 35, 1, objCnn)
+        ComBill = getInfo.GetDocType(1, 0, 35, LangID, objCnn)
         Dim ComBillComHeader As String = ""
         If ComBill.Rows.Count > 0 Then
-            ComBillComHeader = ComBill.Rows(0).Item("DocumentTypeHeader")
+            If Not IsDBNull(ComBill.Rows(0).Item("DocumentTypeHeader")) Then
+                ComBillComHeader = ComBill.Rows(0).Item("DocumentTypeHeader")
+            End If
         End If
 
         Dim str As String

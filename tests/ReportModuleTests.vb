@@ -104,6 +104,10 @@ Public Class ReportModuleTests
         Exec("update Property set FrontSystemType=0 where PropertyID=1")
         Assert.EndsWith(">OWN2603/00042</a>", result.Rows(0)("ReceiptNumber").ToString)
         Assert.EndsWith(">OWN352603/00007</a>", result.Rows(2)("ReceiptNumber").ToString)
+
+        ' A combine-bill document type with no header gives a receipt number without one.
+        Exec("update DocumentType set DocumentTypeHeader=NULL where DocumentTypeID=35 AND ShopID=1")
+        Assert.EndsWith(">2603/00007</a>", Report.CreateSearchOrderNumberReportDataTable(raw, 1, objCnn).Rows(2)("ReceiptNumber").ToString)
     End Sub
 
     <Fact>
@@ -135,6 +139,9 @@ Public Class ReportModuleTests
 
         raw = Report.SearchReportByTable("", "'2026-03-01'", "'2026-03-02'", 82, 8202, 1, objCnn)
         Assert.Equal({"8202"}, Column(Report.CreateSearchTableReportDataTable(raw, 1, objCnn), "TransactionID"))
+
+        Exec("update DocumentType set DocumentTypeHeader=NULL where DocumentTypeID=35 AND ShopID=1")
+        Assert.EndsWith(">TA2603/00002</a>", Report.CreateSearchTableReportDataTable(raw, 1, objCnn).Rows(0)("ReceiptNumber").ToString)
     End Sub
 
     <Fact>
