@@ -193,11 +193,13 @@ Public Class ReportModuleTests
         Exec("insert into HistoryOfChangeDetailSubmitOrder (TransactionID, ComputerID, TableID, ProductID, ProductName, OrderAmount, StaffID, ChangeDateTime, FrontFunctionID) values (7101,71,7101,7101,'Tea',2,71,?,1)", #3/1/2026 10:00:00 AM#)
         Exec("insert into HistoryOfMoveTable (TransactionID, ComputerID, TableID, ToTransactionID, ToComputerID, ToTableID, MoveStaffID, MoveDateTime, FrontFunctionID) values (7101,71,7101,7102,71,7102,71,?,11)", #3/1/2026 12:00:00 PM#)
         Exec("insert into HistoryOfMoveOrderDetail (TransactionID, ComputerID, TableID, ProductID, OrderAmount, ToTransactionID, ToComputerID, ToTableID, MoveAmount, MoveStaffID, MoveDateTime, FrontFunctionID) values (7102,71,7102,7101,3,7101,71,7101,1,71,?,10)", #3/2/2026 9:00:00 AM#)
+        ' An order moved from a table into a bill with no table.
+        Exec("insert into HistoryOfMoveOrderDetail (TransactionID, ComputerID, TableID, ProductID, OrderAmount, ToTransactionID, ToComputerID, ToTableID, MoveAmount, MoveStaffID, MoveDateTime, FrontFunctionID) values (7101,71,7101,7101,2,7103,71,0,1,71,?,10)", #3/2/2026 10:00:00 AM#)
 
         Dim raw As DataTable = Report.CreateHistoryOfOrderReport(objCnn, 71, "'2026-03-01'", "'2026-03-02'", 0, 71, True, True, True, 1)
         Dim result As DataTable = Report.CreateHistoryOrderReportDataTable(raw, 71)
 
-        Assert.Equal({"-1", "1", "11", "-1", "10"}, Column(result, "FrontFunctionID"))
+        Assert.Equal({"-1", "1", "11", "-1", "10", "10"}, Column(result, "FrontFunctionID"))
         Assert.Equal("01 March 2026", result.Rows(0)("ProductName").ToString)
         Assert.Equal("02 March 2026", result.Rows(3)("ProductName").ToString)
         Assert.Equal("Tea", result.Rows(1)("ProductName").ToString)
@@ -212,7 +214,7 @@ Public Class ReportModuleTests
 
         raw = Report.CreateHistoryOfOrderReport(objCnn, 71, "'2026-03-01'", "'2026-03-02'", 0, 71, False, True, True, 1)
         result = Report.CreateHistoryOrderReportDataTable(raw, 71)
-        Assert.Equal(4, result.Rows.Count)
+        Assert.Equal(5, result.Rows.Count)
         Assert.DoesNotContain(result.Select(), Function(row) row("FrontFunctionID").ToString = "11")
     End Sub
 
@@ -247,6 +249,7 @@ Public Class ReportModuleTests
         AddStaff(73, "Cat")
         AddSession(73, 73, #3/1/2026 8:00:00 AM#, #3/1/2026 4:00:00 PM#)
         AddSession(73, 73, #3/2/2026 9:00:00 AM#, #3/2/2026 3:00:00 PM#)
+        AddSession(73, 73, #3/2/2026 6:00:00 PM#, #3/2/2026 10:00:00 PM#)
         AddSession(73, 73, #3/10/2026 9:00:00 AM#, Nothing)
         AddSession(74, 73, #3/1/2026 8:00:00 AM#, Nothing)
 
