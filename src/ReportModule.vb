@@ -1051,7 +1051,7 @@ Public Class ReportModule
         strSql = strSql & " from StaffWorkingSession a, ProductLevel pl, Staffs s " _
              & " where a.ProductLevelID=pl.ProductLevelID AND a.StaffID=s.StaffID " _
              & DocsCon _
-             & " group by a.ProductLevelID,pl.ProductLevelCode,a.StaffID,s.StaffCode,a.SessionDate " _
+             & " group by a.ProductLevelID,pl.ProductLevelCode,a.StaffID,s.StaffCode,a.SessionDate,a.StartTime " _
              & " Order By " & OrderBy
 
         ResultData = objDB.List(strSql, objCnn)

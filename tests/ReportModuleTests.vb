@@ -261,7 +261,7 @@ Public Class ReportModuleTests
             sessions.Add(row("ProductLevelID").ToString & " " & Format(row("ClockInTime"), "yyyy-MM-dd HH:mm"))
         Next
         sessions.Sort()
-        Assert.Equal({"73 2026-03-01 08:00", "73 2026-03-02 09:00"}, sessions)
+        Assert.Equal({"73 2026-03-01 08:00", "73 2026-03-02 09:00", "73 2026-03-02 18:00"}, sessions)
     End Sub
 
 End Class
