@@ -115,7 +115,7 @@ Public Class ReportModule
             End If
         End If
 
-        Dim CombineBillHeader As String
+        Dim ReceiptNumber As String
         Dim ComBill As DataTable
         ComBill = getInfo.GetDocType(1, 0, 35, LangID, objCnn)
         Dim ComBillComHeader As String = ""
@@ -161,12 +161,12 @@ Public Class ReportModule
             End If
 
             If IsDBNull(dtTable.Rows(i).Item("ReceiptID")) Or IsDBNull(dtTable.Rows(i).Item("ReceiptMonth")) Or IsDBNull(dtTable.Rows(i).Item("ReceiptYear")) Then
-                CombineBillHeader = "-"
+                ReceiptNumber = "-"
             Else
-                CombineBillHeader = FormatDocNumber.GetReceiptHeader(header, dtTable.Rows(i).Item("ReceiptYear"), dtTable.Rows(i).Item("ReceiptMonth"), dtTable.Rows(i).Item("ReceiptID"))
+                ReceiptNumber = FormatDocNumber.GetReceiptHeader(header, dtTable.Rows(i).Item("ReceiptYear"), dtTable.Rows(i).Item("ReceiptMonth"), dtTable.Rows(i).Item("ReceiptID"))
             End If
 
-            drow.Item("ReceiptNumber") = "<a class=""smallText"" href=""JavaScript: newWindow = window.open( 'BillDetails.aspx?ComputerID=" & dtTable.Rows(i).Item("ComputerID").ToString & "&ShopID=" & dtTable.Rows(i).Item("ShopID").ToString & "&TransactionID=" & dtTable.Rows(i).Item("TransactionID").ToString & "', '', 'width=750,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & CombineBillHeader & "</a>"
+            drow.Item("ReceiptNumber") = "<a class=""smallText"" href=""JavaScript: newWindow = window.open( 'BillDetails.aspx?ComputerID=" & dtTable.Rows(i).Item("ComputerID").ToString & "&ShopID=" & dtTable.Rows(i).Item("ShopID").ToString & "&TransactionID=" & dtTable.Rows(i).Item("TransactionID").ToString & "', '', 'width=750,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & ReceiptNumber & "</a>"
 
             drow.Item("OrderNumber") = dtTable.Rows(i).Item("OrderNo")
 
@@ -265,7 +265,7 @@ Public Class ReportModule
             End If
         End If
 
-        Dim CombineBillHeader As String
+        Dim ReceiptNumber As String
         Dim ComBill As DataTable
         ComBill = getInfo.GetDocType(1, 0, 35, LangID, objCnn)
         Dim ComBillComHeader As String = ""
@@ -312,12 +312,12 @@ Public Class ReportModule
             End If
 
             If IsDBNull(dtTable.Rows(i).Item("ReceiptID")) Or IsDBNull(dtTable.Rows(i).Item("ReceiptMonth")) Or IsDBNull(dtTable.Rows(i).Item("ReceiptYear")) Then
-                CombineBillHeader = "-"
+                ReceiptNumber = "-"
             Else
-                CombineBillHeader = FormatDocNumber.GetReceiptHeader(header, dtTable.Rows(i).Item("ReceiptYear"), dtTable.Rows(i).Item("ReceiptMonth"), dtTable.Rows(i).Item("ReceiptID"))
+                ReceiptNumber = FormatDocNumber.GetReceiptHeader(header, dtTable.Rows(i).Item("ReceiptYear"), dtTable.Rows(i).Item("ReceiptMonth"), dtTable.Rows(i).Item("ReceiptID"))
             End If
 
-            drow.Item("ReceiptNumber") = "<a class=""smallText"" href=""JavaScript: newWindow = window.open( 'BillDetails.aspx?ComputerID=" & dtTable.Rows(i).Item("ComputerID").ToString & "&ShopID=" & dtTable.Rows(i).Item("ShopID").ToString & "&TransactionID=" & dtTable.Rows(i).Item("TransactionID").ToString & "', '', 'width=750,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & CombineBillHeader & "</a>"
+            drow.Item("ReceiptNumber") = "<a class=""smallText"" href=""JavaScript: newWindow = window.open( 'BillDetails.aspx?ComputerID=" & dtTable.Rows(i).Item("ComputerID").ToString & "&ShopID=" & dtTable.Rows(i).Item("ShopID").ToString & "&TransactionID=" & dtTable.Rows(i).Item("TransactionID").ToString & "', '', 'width=750,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & ReceiptNumber & "</a>"
 
             OrderData = objDB.List("select distinct(CONCAT(IF(OrderBookNo is NULL,'-',OrderBookNo),'/',OrderNumber)) AS OrderNo from orderbookrecord where transactionid=" & dtTable.Rows(i).Item("TransactionID").ToString & " and computerid=" & dtTable.Rows(i).Item("ComputerID").ToString & " order by OrderBookNo,OrderNumber", objCnn)
             OrderList = ""
