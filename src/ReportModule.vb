@@ -715,7 +715,7 @@ Public Class ReportModule
                                                       ByVal ShopID As Integer) As DataTable
         Dim row As Integer
         Dim MoveDate As Date
-        Dim firstDate As DateTime
+        Dim headingDate As DateTime
 
         Dim fromTransID As Integer
         Dim fromComID As Integer
@@ -731,7 +731,7 @@ Public Class ReportModule
         Dim historyData As String
         Dim strDesp As String
 
-        Dim tempStr As String
+        Dim frontFunctionCode As String
         Dim frontFunctionID As Integer
 
         Dim perviousDateStr As String
@@ -740,22 +740,22 @@ Public Class ReportModule
         Dim originalAmount As String
         Dim moveAmount As String
 
-        Dim provDT As DataTable
-        provDT = CreateHistoryOrderDataTableStructure()
+        Dim dtHistory As DataTable
+        dtHistory = CreateHistoryOrderDataTableStructure()
 
         If dtHistRawData.Rows.Count > 0 Then
             MoveDate = dtHistRawData.Rows(0).Item("MoveDateTime")
-            firstDate = MoveDate.Date.AddDays(-1)
+            headingDate = MoveDate.Date.AddDays(-1)
         End If
 
         For row = 0 To dtHistRawData.Rows.Count - 1
 
             MoveDate = dtHistRawData.Rows(row).Item("MoveDateTime")
 
-            If firstDate <> MoveDate.Date Then
-                firstDate = MoveDate.Date
-                moveDateStr = Format(firstDate, "dd MMMM yyyy")
-                Call InsertDataIntoHistoryOrderDataTable(provDT, -1, -1, -1, -1, "", "", -1, "", "", "", "", moveDateStr, "", "", "", "", "")
+            If headingDate <> MoveDate.Date Then
+                headingDate = MoveDate.Date
+                moveDateStr = Format(headingDate, "dd MMMM yyyy")
+                Call InsertDataIntoHistoryOrderDataTable(dtHistory, -1, -1, -1, -1, "", "", -1, "", "", "", "", moveDateStr, "", "", "", "", "")
             End If
 
             If IsDBNull(dtHistRawData.Rows(row).Item("TableName")) = False Then
@@ -769,7 +769,7 @@ Public Class ReportModule
                 toTableName = ""
             End If
 
-            tempStr = dtHistRawData.Rows(row).Item("FrontFunctionCode")
+            frontFunctionCode = dtHistRawData.Rows(row).Item("FrontFunctionCode")
 
             Select Case dtHistRawData.Rows(row).Item("FrontFunctionID")
                 Case 10, 13
@@ -840,10 +840,10 @@ Public Class ReportModule
                 strDesp = ""
             End If
 
-            Call InsertDataIntoHistoryOrderDataTable(provDT, dtHistRawData.Rows(row).Item("TransactionID"), dtHistRawData.Rows(row).Item("ComputerID"), dtHistRawData.Rows(row).Item("ToTransactionID"), dtHistRawData.Rows(row).Item("ToComputerID"), fromTableName, toTableName, dtHistRawData.Rows(row).Item("FrontFunctionID"), tempStr, strDesp, moveStaff, moveTimeStr, productName, originalAmount, moveAmount, moveFromRef, moveToRef, historyNote)
+            Call InsertDataIntoHistoryOrderDataTable(dtHistory, dtHistRawData.Rows(row).Item("TransactionID"), dtHistRawData.Rows(row).Item("ComputerID"), dtHistRawData.Rows(row).Item("ToTransactionID"), dtHistRawData.Rows(row).Item("ToComputerID"), fromTableName, toTableName, dtHistRawData.Rows(row).Item("FrontFunctionID"), frontFunctionCode, strDesp, moveStaff, moveTimeStr, productName, originalAmount, moveAmount, moveFromRef, moveToRef, historyNote)
         Next row
 
-        Return provDT
+        Return dtHistory
     End Function
 
     Public Function DocumentByGroupReport(ByVal TableNameString As String, ByVal ShopID As Integer, ByVal DocumentTypeGroupID As Integer, ByVal StartDate As String, ByVal EndDate As String _
