@@ -24,12 +24,12 @@ Public Class ReportModule
                                     , ByVal OrderBookNo As String, ByVal OrderNumber As String, ByVal LangID As Integer, ByVal objCnn As OdbcConnection) As DataTable
 
         Dim str As String = ""
-        Dim shps, shps1, shps2, shps3 As String
+        Dim shps, shps1 As String
         Dim i As Integer
         Dim CastZero As String
         Dim Result As DataTable
 
-        Dim strSql, UseShopID, Preferencestr As String
+        Dim strSql, UseShopID As String
 
         Dim [Property] As New POSMySQL.POSControl.CPreferences
         Dim TempDt As DataTable
@@ -82,7 +82,6 @@ Public Class ReportModule
 
     Public Function CreateSearchOrderNumberReportDataTable(ByVal dtTable As DataTable, ByVal LangID As Integer, ByVal objCnn As Odbc.OdbcConnection) As DataTable
         Dim header As String
-        Dim htmlTemp As String
 
         Dim dtData As New DataTable
         Dim drow As DataRow
@@ -182,12 +181,12 @@ Public Class ReportModule
                                         , ByVal TableID As Integer, ByVal LangID As Integer, ByVal objCnn As OdbcConnection) As DataTable
 
         Dim str As String = ""
-        Dim shps, shps1, shps2, shps3 As String
+        Dim shps, shps1 As String
         Dim i As Integer
         Dim CastZero As String
         Dim Result As DataTable
 
-        Dim strSql, UseShopID, Preferencestr As String
+        Dim strSql, UseShopID As String
 
         Dim [Property] As New POSMySQL.POSControl.CPreferences
         Dim TempDt As DataTable
@@ -232,7 +231,7 @@ Public Class ReportModule
     End Function
 
     Public Function CreateSearchTableReportDataTable(ByVal dtTable As DataTable, ByVal LangID As Integer, ByVal objCnn As Odbc.OdbcConnection) As DataTable
-        Dim header, OrderList, htmlTemp As String
+        Dim header, OrderList As String
         Dim OrderData As DataTable
 
         Dim dtData As New DataTable
@@ -274,8 +273,6 @@ Public Class ReportModule
                 ComBillComHeader = ComBill.Rows(0).Item("DocumentTypeHeader")
             End If
         End If
-
-        Dim str As String
 
         For i = 0 To dtTable.Rows.Count - 1
             drow = dtData.NewRow
@@ -356,7 +353,6 @@ Public Class ReportModule
         Dim str As String
         Dim dtTemp As DataTable
         Dim defaultDocTypeCon As String
-        Dim productNameList As String
         Dim sqlStr As String
         Dim addStr As String
 
@@ -717,14 +713,9 @@ Public Class ReportModule
         Dim MoveDate As Date
         Dim headingDate As DateTime
 
-        Dim fromTransID As Integer
-        Dim fromComID As Integer
-        Dim toTransID As Integer
-        Dim toComID As Integer
         Dim fromTableName As String
         Dim toTableName As String
         Dim moveStaff As String
-        Dim moveTime As String
         Dim moveFromRef As String
         Dim moveToRef As String
         Dim historyNote As String
@@ -732,9 +723,7 @@ Public Class ReportModule
         Dim strDesp As String
 
         Dim frontFunctionCode As String
-        Dim frontFunctionID As Integer
 
-        Dim perviousDateStr As String
         Dim moveDateStr As String
         Dim productName As String
         Dim originalAmount As String
@@ -916,15 +905,10 @@ Public Class ReportModule
 
         Dim ResultTable As DataTable
         Dim OutputTable, ColumnTable As DataTable
-        Dim Dept, StkCode As String
-
-        Dim Dept1 As String
 
         Dim i As Integer
 
-        Dim dblQty, dblNetCost, dblCostVat, dblTCostNonVat, dblCostNonVat, dblVatAmnt, dblNetTCost As Double
         Dim OrderBy As String
-        Dim dblTempNet As Double
         Dim OutputRow As DataRow
         Dim ColumnRow As DataRow
 
@@ -986,11 +970,6 @@ Public Class ReportModule
         End If
 
         ColumnTable.Rows.Add(ColumnRow)
-
-        Dim count As Integer = 0
-
-        Dim tmpDept As String = ""
-        Dim tmpDoc As String = "-1"
 
         For i = 0 To ResultTable.Rows.Count - 1
 
